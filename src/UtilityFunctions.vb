@@ -5,7 +5,7 @@ Imports System.Security.Cryptography
 Imports System.Windows.Forms
 Imports VAIOCare.Utilities
 
-Module UtilityFunctions
+Public Module UtilityFunctions
 
     Function BuildCmdLine(ByVal filename As String)
         Dim tempStr As String
