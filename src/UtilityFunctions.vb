@@ -34,7 +34,7 @@ Public Module UtilityFunctions
         Dim myReturn As Boolean
         myReturn = False
         If (InStr(model.ToUpper, "ATLAS")) Then Return False
-        If (InStr(model.ToUpper, "AS") And Not (InStr(model.ToUpper, "SAS"))) Then myReturn = True
+        If (InStr(model.ToUpper, "AS") And Not (InStr(model.ToUpper, "SAS") > 0)) Then myReturn = True
         If (InStr(model.ToUpper, "CS")) Then myReturn = True
         If (InStr(model.ToUpper, "NS")) Then myReturn = True
         If (InStr(model.ToUpper, "OS")) Then myReturn = True

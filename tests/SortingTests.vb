@@ -17,6 +17,7 @@ Public Class SortingTests
         Assert.True(IsSATA("FreeAgent GoFlex"))
         Assert.False(IsSATA("ATLAS 10K V"))
         Assert.False(IsSATA("ST3300657SS"))
+        Assert.False(IsSATA("ST300MM0006 SAS"))
 
         Assert.True(IsSCSI("ST3300007LC"))
         Assert.True(IsSCSI("ATLAS 15K II"))
