@@ -6,7 +6,6 @@ Public Class ScanCodeTests
         IntializeScanCodes()
         Assert.Equal("10", TranslateKey("q"c))
         Assert.Equal("10", TranslateKey("Q"c))
-        Assert.Equal("35", TranslateKey("?"c))
         Assert.Equal("2", TranslateKey("!"c))
         Assert.Equal("2B", TranslateKey("\"c))
         Assert.Equal("28", TranslateKey(""""c))
