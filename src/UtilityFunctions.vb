@@ -417,11 +417,14 @@ Public Module UtilityFunctions
                         ByVal intLineThickness As Integer)
 
 
-        Dim objPen As New System.Drawing.Pen(New System.Drawing.SolidBrush(objColor), intLineThickness)
+        Dim objBrush As New System.Drawing.SolidBrush(objColor)
+        Dim objPen As New System.Drawing.Pen(objBrush, intLineThickness)
         objPen.StartCap = System.Drawing.Drawing2D.LineCap.Round
         objPen.EndCap = System.Drawing.Drawing2D.LineCap.Round
 
         objGraphics.DrawLine(objPen, objPointOne, objPointTwo)
+        objPen.Dispose()
+        objBrush.Dispose()
 
     End Sub
 
@@ -690,8 +693,10 @@ Public Module UtilityFunctions
         Catch ex1 As Exception When Err.Number = 53
             MsgBox("Please check to make sure the path and filename are correct and if the file exists.", MsgBoxStyle.Exclamation, "Invalid Path or Filename")
         Catch ex2 As Exception
-            fsInput.Close()
-            fsOutput.Close()
+            If fsInput IsNot Nothing Then fsInput.Close()
+            If fsOutput IsNot Nothing Then fsOutput.Close()
+            My.Computer.FileSystem.CurrentDirectory = cwd
+            Throw
         End Try
         My.Computer.FileSystem.CurrentDirectory = cwd
     End Sub
@@ -717,24 +722,28 @@ Public Module UtilityFunctions
             New StreamReader(decStream)
 
         Dim lastLine As String = Nothing
-        Do Until sr.Peek = sr.EndOfStream
-            rawLine = sr.ReadLine()
-            If Not rawLine.Contains("//") And rawLine.Length > 0 Then
-                If rawLine.Contains("#") Then
-                    runTimeFile.Add(rawLine & vbCrLf)
-                Else
-                    If EndOfFunction(rawLine, lastLine) = True Then
-                        runTimeFile.Add(vbCrLf)
-                        runTimeFile.Add(rawLine)
+        Try
+            Do Until sr.Peek = sr.EndOfStream
+                rawLine = sr.ReadLine()
+                If Not rawLine.Contains("//") And rawLine.Length > 0 Then
+                    If rawLine.Contains("#") Then
+                        runTimeFile.Add(rawLine & vbCrLf)
                     Else
-                        runTimeFile.Add(rawLine)
+                        If EndOfFunction(rawLine, lastLine) = True Then
+                            runTimeFile.Add(vbCrLf)
+                            runTimeFile.Add(rawLine)
+                        Else
+                            runTimeFile.Add(rawLine)
+                        End If
                     End If
+                    lastLine = rawLine
                 End If
-                lastLine = rawLine
-            End If
-        Loop
-        runTimeFile.Add(vbCrLf)
-        decStream.Close()
+            Loop
+            runTimeFile.Add(vbCrLf)
+            decStream.Close()
+        Finally
+            fin.Close()
+        End Try
     End Sub
 
     Public Sub DecryptAESData(ByVal inName As String)
@@ -1044,7 +1053,7 @@ Public Module UtilityFunctions
         Dim fout As FileStream = New FileStream(outName, FileMode.OpenOrCreate, FileAccess.Write)
         fout.SetLength(0)
 
-        Dim bin(4096) As Byte
+        Dim bin() As Byte = System.Text.Encoding.UTF8.GetBytes(data)
 
         Dim rdlen As Long = 0
         Dim totlen As Long = data.Length
@@ -1057,10 +1066,7 @@ Public Module UtilityFunctions
 
         Console.WriteLine("Encrypting...")
 
-        For i As Integer = 0 To data.Length - 1
-            bin(i) = Convert.ChangeType(data(i), TypeCode.Byte)
-        Next
-        len = data.Length
+        len = bin.Length
 
         csEncrypted.Write(bin, 0, len)
         rdlen = Convert.ToInt32(rdlen + (len / des.BlockSize) * des.BlockSize)
