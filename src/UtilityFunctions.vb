@@ -695,10 +695,10 @@ Public Module UtilityFunctions
         Catch ex2 As Exception
             If fsInput IsNot Nothing Then fsInput.Close()
             If fsOutput IsNot Nothing Then fsOutput.Close()
-            My.Computer.FileSystem.CurrentDirectory = cwd
             Throw
+        Finally
+            My.Computer.FileSystem.CurrentDirectory = cwd
         End Try
-        My.Computer.FileSystem.CurrentDirectory = cwd
     End Sub
     Public Sub DecryptData(ByVal inName As String, _
                         ByVal desKey() As Byte, _
