@@ -645,18 +645,18 @@ Public Module UtilityFunctions
 
             Dim lastLine As String
 
-            Dim DES As New System.Security.Cryptography.RijndaelManaged
+            Dim rijndael As New System.Security.Cryptography.RijndaelManaged
 
             Select Case Direction
                 Case CryptoAction.ActionEncrypt
-                    fsEncrypted = New CryptoStream(fsOutput, DES.CreateEncryptor(bytKey, bytIV), CryptoStreamMode.Write)
+                    fsEncrypted = New CryptoStream(fsOutput, rijndael.CreateEncryptor(bytKey, bytIV), CryptoStreamMode.Write)
                     Do While lngBytesProcessed < lngFileLength
                         intBytesInCurrentBlock = fsInput.Read(bytBuffer, 0, 4096)
                         fsEncrypted.Write(bytBuffer, 0, intBytesInCurrentBlock)
                         lngBytesProcessed = lngBytesProcessed + intBytesInCurrentBlock
                     Loop
                 Case CryptoAction.ActionDecrypt
-                    fsEncrypted = New CryptoStream(fsInput, DES.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Read)
+                    fsEncrypted = New CryptoStream(fsInput, rijndael.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Read)
                     Dim FDEfound As Boolean = False
                     Dim srDecrypted As New StreamReader(fsEncrypted)
                     Dim strContents As String
@@ -782,7 +782,7 @@ Public Module UtilityFunctions
 
         Dim chrData() As Char = strPassword.ToCharArray
         Dim bytSource(chrData.GetUpperBound(0)) As Byte
-        Dim bytPtr(0 To 7) As Byte
+        Dim bytKey(0 To 7) As Byte
         Dim bHash As Byte()
 
         For intCounter = 0 To chrData.GetUpperBound(0)
@@ -792,11 +792,11 @@ Public Module UtilityFunctions
         Dim Sha512 As New SHA512Managed
         bHash = Sha512.ComputeHash(bytSource)
 
-        For iPtr = 0 To 7
-            bytPtr(iPtr) = bHash(iPtr)
+        For intIndex = 0 To 7
+            bytKey(intIndex) = bHash(intIndex)
         Next
 
-        Return bytPtr
+        Return bytKey
 
     End Function
 
@@ -804,7 +804,7 @@ Public Module UtilityFunctions
 
         Dim chrData() As Char = strPassword.ToCharArray
         Dim bytSource(chrData.GetUpperBound(0)) As Byte
-        Dim bytPtr(0 To 7) As Byte
+        Dim bytIV(0 To 7) As Byte
         Dim bHash As Byte()
 
         For intCounter = 0 To chrData.GetUpperBound(0)
@@ -814,11 +814,11 @@ Public Module UtilityFunctions
         Dim Sha512 As New SHA512Managed
         bHash = Sha512.ComputeHash(bytSource)
 
-        For iPtr = 8 To 15
-            bytPtr(iPtr - 8) = bHash(iPtr)
+        For intIndex = 8 To 15
+            bytIV(intIndex - 8) = bHash(intIndex)
         Next
 
-        Return bytPtr
+        Return bytIV
 
     End Function
 
@@ -846,13 +846,13 @@ Public Module UtilityFunctions
         Dim tryCount As Integer
         Dim line As String = Nothing
         Dim tempstring As String
-        Dim result As String
+        Dim testCommand As String
         Dim device As Integer = GetDeviceIndexBySN(sn)
 
         myDevices(device).PipeNumber = myPipes.GetAvailablePipe(myDevices(device).Pipe)
         myDevices(device).Pipe.write("use apti;" & vbCrLf)
         LoadScriptFileToStxCon(myDevices(device).Pipe)
-        result = Nothing
+        testCommand = Nothing
         If scanCode Then
             Dim count As Integer = 0
             myDevices(device).Pipe.write("uchar upw[32];" & vbCrLf)
@@ -863,12 +863,12 @@ Public Module UtilityFunctions
                 myDevices(device).Pipe.write(tempstring)
                 count += 1
             Next
-            result = "TestPassword(" & userMaster.ToString & ",upw);" & vbCrLf
+            testCommand = "TestPassword(" & userMaster.ToString & ",upw);" & vbCrLf
         Else
             If InStr(pw, """") > 0 Or InStr(pw, vbCr) > 0 Or InStr(pw, vbLf) > 0 Then Return False
-            result = "TestPasswordText(" & userMaster.ToString & ",""" & pw & """);" & vbCrLf
+            testCommand = "TestPasswordText(" & userMaster.ToString & ",""" & pw & """);" & vbCrLf
         End If
-        myDevices(device).Pipe.write(result)
+        myDevices(device).Pipe.write(testCommand)
         For tryCount = 0 To 14
             line = myDevices(device).Pipe.GetNextLine(vbCrLf)
             If line.Contains("100") Then Return True
