@@ -8,9 +8,7 @@ Imports VAIOCare.Utilities
 Public Module UtilityFunctions
 
     Function BuildCmdLine(ByVal filename As String)
-        Dim tempStr As String
-        tempStr = "-legacyconsole /v 2 /s 512 " & filename
-        Return tempStr
+        Return "-legacyconsole /v 2 /s 512 " & filename
     End Function
 
     Public Function IsDalvetia(ByVal model As String) As Boolean
@@ -246,13 +244,11 @@ Public Module UtilityFunctions
     End Function
 
     Sub DisplayDriveNotSelectedWarning()
-        Dim ret As Integer
-        ret = MsgBox("Please select a drive before selecting a test", MsgBoxStyle.OkOnly + MsgBoxStyle.OkOnly + MsgBoxStyle.DefaultButton1)
+        MsgBox("Please select a drive before selecting a test", MsgBoxStyle.OkOnly + MsgBoxStyle.DefaultButton1)
     End Sub
 
     Public Sub UpDateStatus(ByVal device As deviceStruct, ByVal message As String, ByVal tlpDevices As TableLayoutPanel)
-        Dim myStatusLabel As New Windows.Forms.Label
-        myStatusLabel = CType(tlpDevices.GetControlFromPosition(4, device.DisplayRow), Windows.Forms.Label)
+        Dim myStatusLabel As Windows.Forms.Label = CType(tlpDevices.GetControlFromPosition(4, device.DisplayRow), Windows.Forms.Label)
 
         myStatusLabel.Text = message
         myStatusLabel.ForeColor = Color.Black
@@ -263,8 +259,7 @@ Public Module UtilityFunctions
     End Sub
 
     Public Sub AppendToStatus(ByVal device As deviceStruct, ByVal message As String, ByVal newcolor As Color, ByVal tlpDevices As TableLayoutPanel)
-        Dim myStatusLabel As New Windows.Forms.Label
-        myStatusLabel = CType(tlpDevices.GetControlFromPosition(4, device.DisplayRow), Windows.Forms.Label)
+        Dim myStatusLabel As Windows.Forms.Label = CType(tlpDevices.GetControlFromPosition(4, device.DisplayRow), Windows.Forms.Label)
 
         myStatusLabel.Text = device.CurrentTest & message
         myStatusLabel.TextAlign = ContentAlignment.MiddleLeft
@@ -275,8 +270,7 @@ Public Module UtilityFunctions
     End Sub
 
     Public Sub UpDateCheckMark(ByVal device As deviceStruct, ByVal tlpDevices As TableLayoutPanel)
-        Dim myCheck As New Windows.Forms.CheckBox
-        myCheck = CType(tlpDevices.GetControlFromPosition(0, device.DisplayRow), Windows.Forms.CheckBox)
+        Dim myCheck As Windows.Forms.CheckBox = CType(tlpDevices.GetControlFromPosition(0, device.DisplayRow), Windows.Forms.CheckBox)
         myCheck.Checked = False
         myCheck.Enabled = True
         tlpDevices.SetRow(myCheck, device.DisplayRow)
@@ -286,7 +280,6 @@ Public Module UtilityFunctions
         Dim myShell As Object = Nothing
         Dim launchSuccess As Boolean
         Dim rtString As String
-        Dim returnCode As Integer
 
         For i = 1 To deviceCount 'quick way out if you are only using one drive
             If Not (myDevices(i).STXInterface Is "apti") Then Continue For
@@ -324,7 +317,6 @@ Public Module UtilityFunctions
         Dim myShell As Object = Nothing
         Dim launchSuccess As Boolean
         Dim rtString As String
-        Dim returnCode As Short = 0
 
         For i = 1 To deviceCount 'quick way out if you are only using one drive, or one at a time
             If Not (myDevices(i).STXInterface Is "usb") Then Continue For
@@ -657,7 +649,6 @@ Public Module UtilityFunctions
                     Loop
                 Case CryptoAction.ActionDecrypt
                     fsEncrypted = New CryptoStream(fsInput, rijndael.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Read)
-                    Dim FDEfound As Boolean = False
                     Dim srDecrypted As New StreamReader(fsEncrypted)
                     Dim strContents As String
                     lastLine = Nothing
@@ -707,11 +698,6 @@ Public Module UtilityFunctions
         runTimeFile.Clear()
 
         Dim fin As FileStream = New FileStream(inName, FileMode.Open, FileAccess.Read)
-        Dim bin(4096) As Byte
-
-        Dim rdlen As Long = 0
-        Dim totlen As Long = fin.Length
-        Dim len As Integer
 
         Dim des As New DESCryptoServiceProvider()
         Dim decStream As New CryptoStream(fin, _
@@ -1056,7 +1042,6 @@ Public Module UtilityFunctions
         Dim bin() As Byte = System.Text.Encoding.UTF8.GetBytes(data)
 
         Dim rdlen As Long = 0
-        Dim totlen As Long = data.Length
         Dim len As Integer
 
         Dim des As New DESCryptoServiceProvider()
